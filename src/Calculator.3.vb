@@ -64,6 +64,8 @@ Partial Public Class Calculator
                 For I = 0 To n
                     解括号辅助(I)
                 Next I
+                ' A number written as it stands arrives as text, and Format leaves text as it is.
+                If IsNumeric(M(0)) Then M(0) = CDbl(M(0))
                 If n = 1 Then
                     Result = Format(M(0), M(1))
                 Else
@@ -578,7 +580,7 @@ Partial Public Class Calculator
                 ReDim Preserve StrV(StrN)
                 StrV(StrN) = Result
                 Result = Trim(Str(StrN)) + "$"
-            Case NTN("DAY"), NTN("HOUR"), NTN("MINUTE"), NTN("MONTH"), NTN("SECOND"), NTN("YEAR")
+            Case NTN("DAY"), NTN("HOUR"), NTN("MINUTE"), NTN("MONTH"), NTN("SECOND"), NTN("YEAR"), NTN("LEN")
                 If n > 0 Then
                     ERRORTF = True
                     ERRORN = 5
@@ -611,6 +613,8 @@ Partial Public Class Calculator
                         Result = [Second](M(0))
                     Case NTN("YEAR")
                         Result = Year(M(0))
+                    Case NTN("LEN")
+                        Result = Len(CStr(M(0)))
                 End Select
             Case NTN("MONTHNAME")
                 If n > 1 Then

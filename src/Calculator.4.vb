@@ -231,7 +231,7 @@ Partial Public Class Calculator
                                 M(I) = "1"
                             Next
                         End If
-                        Stemp = DateDiff(M(0), M(1), M(2), M(3), M(4))
+                        Stemp = DateDiff(CStr(M(0)), M(1), M(2), M(3), M(4))
                     Case NTN("PARTITION")
                         HS = True
                         If tempI2 > 3 Then ERRORTF = True : ERRORN = 5 : Exit Function
@@ -267,7 +267,7 @@ Partial Public Class Calculator
                                 M(I) = "1"
                             Next
                         End If
-                        Stemp = DatePart(M(0), M(1), M(2), M(3))
+                        Stemp = DatePart(CStr(M(0)), M(1), M(2), M(3))
                     Case NTN("DATEADD"), NTN("DATESERIAL")
                         HS = True
                         If tempI2 > 2 Then ERRORTF = True : ERRORN = 5 : Exit Function
@@ -278,7 +278,7 @@ Partial Public Class Calculator
                         Next
                         Select Case HSName
                             Case NTN("DATEADD")
-                                Stemp = DateAdd(M(0), M(1), M(2))
+                                Stemp = DateAdd(CStr(M(0)), M(1), M(2))
                             Case NTN("DATESERIAL")
                                 Stemp = DateSerial(M(0), M(1), M(2))
                         End Select
@@ -296,7 +296,7 @@ Partial Public Class Calculator
                         ' The index is 1-based over the arguments after M(0). Example:
                         ' CHOOSE(2@a@b) has tempI2 = 2 and returns M(2), "b"; an index of 0 or 3
                         ' gives error 5.
-                        If Xtemp >= tempI2 + 1 Or Xtemp < 1 Or M(Xtemp) = "" Then
+                        If Xtemp >= tempI2 + 1 OrElse Xtemp < 1 OrElse M(Xtemp) = "" Then
                             ERRORN = 5 : ERRORTF = True
                             Exit Function
                         End If

@@ -129,6 +129,8 @@ Partial Public Class Calculator
                 ZX = Replace(ZX, "8", "0  ")
                 ZX = Replace(ZX, "9", "0  ")
                 ZX = Replace(ZX, "NOT ", "NOT  ")
+                ZX = Replace(ZX, " TRUE ", "")
+                ZX = Replace(ZX, " FALSE ", "")
                 ZX = Replace(ZX, " NOT ", "")
                 ZX = Replace(ZX, " AND ", "")
                 ZX = Replace(ZX, " XOR ", "")
@@ -136,8 +138,6 @@ Partial Public Class Calculator
                 ZX = Replace(ZX, " LIKE ", "")
                 ZX = Replace(ZX, " MOD ", "")
                 ZX = Replace(ZX, " PI ", "")
-                ZX = Replace(ZX, " TRUE ", "")
-                ZX = Replace(ZX, " FALSE ", "")
                 ZX = Replace(ZX, "0", " ") '数字重新别换
                 '数字内常数e
                 ZX = Replace(ZX, "E+", "")
