@@ -233,7 +233,7 @@ Partial Public Class Calculator
                     ' The last two arguments are the finance and reinvest rates, so O1 takes
                     ' indices 0 to n - 2. With MIRR(a, b, c, f, r), n is 4, the flows are a, b and
                     ' c, and the rates are M(3) and M(4).
-                    ReDim O1(0 To n - 1)
+                    ReDim O1(0 To n - 2)
                     If M(n) <> "" Then
                     Else
                         ERRORTF = True
@@ -696,7 +696,7 @@ Partial Public Class Calculator
                         M(0), _
                         M(1))
                     ElseIf n = 0 Then
-                        解括号002 = InputBox( _
+                        解括号002 = IsDate( _
                         M(0))
                     End If
                 End If

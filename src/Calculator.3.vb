@@ -251,7 +251,7 @@ Partial Public Class Calculator
                     Exit Function
                 End If
                 For I = 0 To n
-                    If M(n) = "" Then
+                    If M(I) = "" Then
                         ERRORTF = True
                         ERRORN = 14
                         Exit Function

@@ -335,7 +335,7 @@ Partial Public Class Calculator
                             Case NTN("ISNUMERIC")
                                 Stemp = IsNumeric(Stemp)
                             Case NTN("VAL")
-                                Stemp = CDbl(Stemp)
+                                Stemp = Val(Stemp)
 
                             Case NTN("SIN")
                                 Stemp = Sin(s1)

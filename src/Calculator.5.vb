@@ -193,10 +193,10 @@ Partial Public Class Calculator
             End If
         End If
         If InStr(Part2, "$") <> 0 And InStr(Part1, "?") <> 0 Then
-            If IsDate(Val(Replace(Part2, "$", ""))) Then
+            If IsDate(StrV(Val(Replace(Part2, "$", "")))) Then
                 DateN += 1
                 ReDim Preserve DateV(DateN)
-                DateV(DateN) = Str(Val(Replace(Part2, "$", "")))
+                DateV(DateN) = StrV(Val(Replace(Part2, "$", "")))
                 Part2 = Str(DateN) & "?"
             End If
         End If

@@ -290,7 +290,7 @@ L0:     ERRORN = Err.Number
         If 变量名 = "PI" Then 结果 = False
         If 变量名 = "NOT" Then 结果 = False
         If 变量名 = "AND" Then 结果 = False
-        If 变量名 = "MODE" Then 结果 = False
+        If 变量名 = "MOD" Then 结果 = False
         If 变量名 = "OR" Then 结果 = False
         If 变量名 = "XOR" Then 结果 = False
         If 变量名 = "LIKE" Then 结果 = False
