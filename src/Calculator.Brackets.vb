@@ -483,7 +483,7 @@ Partial Public Class Calculator
                     Case Else
                         ' This branch does not set HS itself, so str2 takes the result only if HS
                         ' is set elsewhere.
-                        Stemp = 解括号001(tempI2, str2, HSName)
+                        Stemp = 解括号常用函数(tempI2, str2, HSName)
                 End Select
                 If HS Then str2 = Stemp
             End If

@@ -1,6 +1,6 @@
 Partial Public Class Calculator
     ''' <summary>
-    ''' Evaluates the built-in named by DJType on M(0) to M(n), so n is the highest index and the
+    ''' Evaluates the built-in named by 括号类型 on M(0) to M(n), so n is the highest index and the
     ''' call has n + 1 arguments. A failed check sets ERRORTF and ERRORN and leaves through Exit
     ''' Function before the function value is set, so the return is Nothing. Codes used: 5 when n is
     ''' too large, 10 when n is too small or an entry is empty inside VAR, STDEV or RGB, and 14 when
@@ -8,13 +8,13 @@ Partial Public Class Calculator
     ''' value returned is then a token of the new index plus "$" or "?". Numeric results come back
     ''' as they are.
     ''' </summary>
-    Private Function 解括号001(ByRef n As Integer, ByRef T4 As String, ByRef DJType As String)
+    Private Function 解括号常用函数(ByRef n As Integer, ByRef T4 As String, ByRef 括号类型 As String)
         Dim Result
         Dim ResultTP
         Dim Sum, SumTP As Double
         Dim ResultTP2
         Dim I As Integer
-        Select Case DJType
+        Select Case 括号类型
             Case NTN("VAR"), NTN("VARP"), NTN("STDEV"), NTN("STDEVP")
                 HS = True
                 ' Each entry goes through 解括号辅助 before it is read. One empty entry stops the whole
@@ -33,7 +33,7 @@ Partial Public Class Calculator
                 ' From here n is the count, not the top index. Because n is ByRef, the caller also
                 ' sees the raised value.
                 n = n + 1
-                Select Case DJType
+                Select Case 括号类型
                     Case NTN("VAR")
                         ' Single-pass formula (n*Sum - SumTP^2) / (n*(n-1)). Example for 2 and 4:
                         ' n = 2, Sum = 20, SumTP = 6, so (40 - 36) / 2 = 2. A single value gives 0
@@ -129,7 +129,7 @@ Partial Public Class Calculator
                 For I = 0 To n
                     解括号辅助(I)
                 Next I
-                Select Case DJType
+                Select Case 括号类型
                     Case NTN("FORMATPERCENT")
                         Result = FormatPercent(M(0), M(1), M(2), M(3), M(4))
                     Case NTN("FORMATCURRENCY")
@@ -304,7 +304,7 @@ Partial Public Class Calculator
                 For I = 0 To n
                     解括号辅助(I)
                 Next I
-                Select Case DJType
+                Select Case 括号类型
                     Case NTN("INSTR")
                         If n = 1 Then
                             Result = InStr(CStr(M(0)), CStr(M(1)))
@@ -345,7 +345,7 @@ Partial Public Class Calculator
                 For I = 0 To n
                     解括号辅助(I)
                 Next I
-                Select Case DJType
+                Select Case 括号类型
                     Case NTN("LCASE")
                         Result = LCase(CStr(M(0)))
                     Case NTN("UCASE")
@@ -375,7 +375,7 @@ Partial Public Class Calculator
                 For I = 0 To n
                     解括号辅助(I)
                 Next I
-                Select Case DJType
+                Select Case 括号类型
                     Case NTN("LEFT")
                         Result = Left(M(0), M(1))
                     Case NTN("RIGHT")
@@ -406,7 +406,7 @@ Partial Public Class Calculator
                 For I = 0 To n
                     解括号辅助(I)
                 Next I
-                Select Case DJType
+                Select Case 括号类型
                     Case NTN("LTRIM")
                         Result = LTrim(M(0))
                     Case NTN("RTRIM")
@@ -599,7 +599,7 @@ Partial Public Class Calculator
                 For I = 0 To n
                     解括号辅助(I)
                 Next I
-                Select Case DJType
+                Select Case 括号类型
                     Case NTN("DAY")
                         ' These date parts are returned as plain numbers, not tokens.
                         Result = Day(M(0))
@@ -755,9 +755,9 @@ Partial Public Class Calculator
                 StrV(StrN) = Result
                 Result = Trim(Str(StrN)) + "$"
             Case Else
-                ' Names not handled here go on to 解括号002 with the same arguments.
-                Result = 解括号002(n, T4, DJType)
+                ' Names not handled here go on to 解括号特殊函数 with the same arguments.
+                Result = 解括号特殊函数(n, T4, 括号类型)
         End Select
-        解括号001 = Result
+        解括号常用函数 = Result
     End Function
 End Class

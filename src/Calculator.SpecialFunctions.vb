@@ -13,7 +13,7 @@ Partial Public Class Calculator
     ''' 5 is set when n is above the allowed range, 10 when it is below, and 14 when the last
     ''' argument is empty.
     ''' </summary>
-    Private Function 解括号002(ByRef n As Integer, ByRef T4 As String, ByRef 括号类型 As String)
+    Private Function 解括号特殊函数(ByRef n As Integer, ByRef T4 As String, ByRef 括号类型 As String)
         Dim i As Integer
         Dim O0(), O1(), O2() As Double
         Select Case 括号类型
@@ -47,9 +47,9 @@ Partial Public Class Calculator
                         Call 解括号辅助(i)
                     Next
                     If n = 3 Then
-                        解括号002 = DDB(M(0), M(1), M(2), M(3))
+                        解括号特殊函数 = DDB(M(0), M(1), M(2), M(3))
                     ElseIf n = 4 Then
-                        解括号002 = DDB(M(0), M(1), M(2), M(3), M(4))
+                        解括号特殊函数 = DDB(M(0), M(1), M(2), M(3), M(4))
                     End If
                 End If
 
@@ -78,11 +78,11 @@ Partial Public Class Calculator
                         Call 解括号辅助(i)
                     Next
                     If n = 4 Then
-                        解括号002 = FormatCurrency(M(0), M(1), M(2), M(3), M(4))
+                        解括号特殊函数 = FormatCurrency(M(0), M(1), M(2), M(3), M(4))
                     ElseIf n = 3 Then
-                        解括号002 = FormatCurrency(M(0), M(1), M(2), M(3))
+                        解括号特殊函数 = FormatCurrency(M(0), M(1), M(2), M(3))
                     ElseIf n = 2 Then
-                        解括号002 = FormatCurrency(M(0), M(1), M(2))
+                        解括号特殊函数 = FormatCurrency(M(0), M(1), M(2))
                     End If
                     ' Text results are not returned directly. They are appended to StrV, and a
                     ' token made of the index plus "$" is returned instead. StrN is raised before
@@ -92,8 +92,8 @@ Partial Public Class Calculator
                     ' number.
                     StrN = StrN + 1
                     ReDim Preserve StrV(0 To StrN)
-                    StrV(StrN) = 解括号002
-                    解括号002 = Trim(Str(StrN)) & "$"
+                    StrV(StrN) = 解括号特殊函数
+                    解括号特殊函数 = Trim(Str(StrN)) & "$"
                 End If
 
             ' n from 2 to 4 allows Rate, NPer and Pmt, plus up to two optional arguments.
@@ -128,11 +128,11 @@ Partial Public Class Calculator
                     ' Omitted optional arguments are passed as 0. A Due of 0 is the same as
                     ' DueDate.EndOfPeriod.
                     If n = 4 Then
-                        解括号002 = FV(M(0), M(1), M(2), M(3), M(4))
+                        解括号特殊函数 = FV(M(0), M(1), M(2), M(3), M(4))
                     ElseIf n = 3 Then
-                        解括号002 = FV(M(0), M(1), M(2), M(3), 0)
+                        解括号特殊函数 = FV(M(0), M(1), M(2), M(3), 0)
                     ElseIf n = 2 Then
-                        解括号002 = FV(M(0), M(1), M(2), 0, 0)
+                        解括号特殊函数 = FV(M(0), M(1), M(2), 0, 0)
                     End If
                 End If
 
@@ -170,11 +170,11 @@ Partial Public Class Calculator
                     Next
                     ' With four or five arguments, the missing FV and Due are passed as 0.
                     If n = 5 Then
-                        解括号002 = IPmt(M(0), M(1), M(2), M(3), M(4), M(5))
+                        解括号特殊函数 = IPmt(M(0), M(1), M(2), M(3), M(4), M(5))
                     ElseIf n = 4 Then
-                        解括号002 = IPmt(M(0), M(1), M(2), M(3), M(4), 0)
+                        解括号特殊函数 = IPmt(M(0), M(1), M(2), M(3), M(4), 0)
                     ElseIf n = 3 Then
-                        解括号002 = IPmt(M(0), M(1), M(2), M(3), 0, 0)
+                        解括号特殊函数 = IPmt(M(0), M(1), M(2), M(3), 0, 0)
                     End If
                 End If
 
@@ -211,7 +211,7 @@ Partial Public Class Calculator
                             O0(i) = M(i)
                         End If
                     Next
-                    解括号002 = IRR(O0, M(n))
+                    解括号特殊函数 = IRR(O0, M(n))
                 End If
 
             ' At least four arguments are needed (n >= 3): one or more cash flows, then the two
@@ -246,7 +246,7 @@ Partial Public Class Calculator
                             O1(i) = M(i)
                         End If
                     Next
-                    解括号002 = MIRR(O1, M(n - 1), M(n))
+                    解括号特殊函数 = MIRR(O1, M(n - 1), M(n))
                 End If
 
             ' n from 2 to 4 allows Rate, Pmt and PV, plus optional FV and Due.
@@ -282,11 +282,11 @@ Partial Public Class Calculator
                     ' Omitted FV and Due are passed as 0, which means a zero final balance and
                     ' payment at the end of each period.
                     If n = 4 Then
-                        解括号002 = NPer(M(0), M(1), M(2), M(3), M(4))
+                        解括号特殊函数 = NPer(M(0), M(1), M(2), M(3), M(4))
                     ElseIf n = 3 Then
-                        解括号002 = NPer(M(0), M(1), M(2), M(3), 0)
+                        解括号特殊函数 = NPer(M(0), M(1), M(2), M(3), 0)
                     ElseIf n = 2 Then
-                        解括号002 = NPer(M(0), M(1), M(2), 0, 0)
+                        解括号特殊函数 = NPer(M(0), M(1), M(2), 0, 0)
                     End If
                 End If
 
@@ -322,7 +322,7 @@ Partial Public Class Calculator
                             O2(i - 1) = M(i)
                         End If
                     Next
-                    解括号002 = NPV(M(0), O2)
+                    解括号特殊函数 = NPV(M(0), O2)
                 End If
 
             ' n from 2 to 4 allows Rate, NPer and PV, plus optional FV and Due.
@@ -357,11 +357,11 @@ Partial Public Class Calculator
                     Next
                     ' Omitted FV and Due are passed as 0, as in FV and NPER.
                     If n = 4 Then
-                        解括号002 = Pmt(M(0), M(1), M(2), M(3), M(4))
+                        解括号特殊函数 = Pmt(M(0), M(1), M(2), M(3), M(4))
                     ElseIf n = 3 Then
-                        解括号002 = Pmt(M(0), M(1), M(2), M(3), 0)
+                        解括号特殊函数 = Pmt(M(0), M(1), M(2), M(3), 0)
                     ElseIf n = 2 Then
-                        解括号002 = Pmt(M(0), M(1), M(2), 0, 0)
+                        解括号特殊函数 = Pmt(M(0), M(1), M(2), 0, 0)
                     End If
                 End If
 
@@ -398,11 +398,11 @@ Partial Public Class Calculator
                     Next
                     ' With four or five arguments, the missing FV and Due are passed as 0.
                     If n = 5 Then
-                        解括号002 = PPmt(M(0), M(1), M(2), M(3), M(4), M(5))
+                        解括号特殊函数 = PPmt(M(0), M(1), M(2), M(3), M(4), M(5))
                     ElseIf n = 4 Then
-                        解括号002 = PPmt(M(0), M(1), M(2), M(3), M(4), 0)
+                        解括号特殊函数 = PPmt(M(0), M(1), M(2), M(3), M(4), 0)
                     ElseIf n = 3 Then
-                        解括号002 = PPmt(M(0), M(1), M(2), M(3), 0, 0)
+                        解括号特殊函数 = PPmt(M(0), M(1), M(2), M(3), 0, 0)
                     End If
                 End If
 
@@ -438,11 +438,11 @@ Partial Public Class Calculator
                     Next
                     ' Omitted FV and Due are passed as 0.
                     If n = 4 Then
-                        解括号002 = PV(M(0), M(1), M(2), M(3), M(4))
+                        解括号特殊函数 = PV(M(0), M(1), M(2), M(3), M(4))
                     ElseIf n = 3 Then
-                        解括号002 = PV(M(0), M(1), M(2), M(3), 0)
+                        解括号特殊函数 = PV(M(0), M(1), M(2), M(3), 0)
                     ElseIf n = 2 Then
-                        解括号002 = PV(M(0), M(1), M(2), 0, 0)
+                        解括号特殊函数 = PV(M(0), M(1), M(2), 0, 0)
                     End If
                 End If
 
@@ -478,13 +478,13 @@ Partial Public Class Calculator
                         Call 解括号辅助(i)
                     Next
                     If n = 5 Then
-                        解括号002 = Rate(M(0), M(1), M(2), M(3), M(4), M(5))
+                        解括号特殊函数 = Rate(M(0), M(1), M(2), M(3), M(4), M(5))
                     ElseIf n = 4 Then
-                        解括号002 = Rate(M(0), M(1), M(2), M(3), M(4), 0.1)
+                        解括号特殊函数 = Rate(M(0), M(1), M(2), M(3), M(4), 0.1)
                     ElseIf n = 3 Then
-                        解括号002 = Rate(M(0), M(1), M(2), M(3), 0, 0.1)
+                        解括号特殊函数 = Rate(M(0), M(1), M(2), M(3), 0, 0.1)
                     ElseIf n = 2 Then
-                        解括号002 = Rate(M(0), M(1), M(2), 0, 0, 0.1)
+                        解括号特殊函数 = Rate(M(0), M(1), M(2), 0, 0, 0.1)
                     End If
                 End If
 
@@ -514,7 +514,7 @@ Partial Public Class Calculator
                     For i = 0 To n
                         Call 解括号辅助(i)
                     Next
-                    解括号002 = SLN(M(0), M(1), M(2))
+                    解括号特殊函数 = SLN(M(0), M(1), M(2))
                 End If
 
             ' Exactly four arguments are accepted (n = 3).
@@ -545,7 +545,7 @@ Partial Public Class Calculator
                     For i = 0 To n
                         Call 解括号辅助(i)
                     Next
-                    解括号002 = SYD(M(0), M(1), M(2), M(3))
+                    解括号特殊函数 = SYD(M(0), M(1), M(2), M(3))
                 End If
 
             ' Exactly three arguments are accepted (n = 2): the condition and both branches.
@@ -568,9 +568,9 @@ Partial Public Class Calculator
                     ' last argument.
                     Call 解括号辅助(0)
                     If M(0) Then
-                        解括号002 = M(1)
+                        解括号特殊函数 = M(1)
                     Else
-                        解括号002 = M(2)
+                        解括号特殊函数 = M(2)
                     End If
 
                 End If
@@ -615,29 +615,29 @@ Partial Public Class Calculator
                         Call 解括号辅助(i)
                     Next
                     If n = 4 Then
-                        解括号002 = InputBox( _
+                        解括号特殊函数 = InputBox( _
                         M(0), _
                         M(1), _
                         M(2), _
                         M(3), _
                         M(4))
                     ElseIf n = 3 Then
-                        解括号002 = InputBox( _
+                        解括号特殊函数 = InputBox( _
                         M(0), _
                         M(1), _
                         M(2), _
                         M(3))
                     ElseIf n = 2 Then
-                        解括号002 = InputBox( _
+                        解括号特殊函数 = InputBox( _
                         M(0), _
                         M(1), _
                         M(2))
                     ElseIf n = 1 Then
-                        解括号002 = InputBox( _
+                        解括号特殊函数 = InputBox( _
                         M(0), _
                         M(1))
                     ElseIf n = 0 Then
-                        解括号002 = InputBox( _
+                        解括号特殊函数 = InputBox( _
                         M(0))
                     End If
 
@@ -645,8 +645,8 @@ Partial Public Class Calculator
                     ' caller receives its index followed by "$".
                     StrN = StrN + 1
                     ReDim Preserve StrV(0 To StrN)
-                    StrV(StrN) = 解括号002
-                    解括号002 = Trim(Str(StrN)) & "$"
+                    StrV(StrN) = 解括号特殊函数
+                    解括号特殊函数 = Trim(Str(StrN)) & "$"
 
                 End If
 
@@ -674,29 +674,29 @@ Partial Public Class Calculator
                         Call 解括号辅助(i)
                     Next
                     If n = 4 Then
-                        解括号002 = InputBox( _
+                        解括号特殊函数 = InputBox( _
                         M(0), _
                         M(1), _
                         M(2), _
                         M(3), _
                         M(4))
                     ElseIf n = 3 Then
-                        解括号002 = InputBox( _
+                        解括号特殊函数 = InputBox( _
                         M(0), _
                         M(1), _
                         M(2), _
                         M(3))
                     ElseIf n = 2 Then
-                        解括号002 = InputBox( _
+                        解括号特殊函数 = InputBox( _
                         M(0), _
                         M(1), _
                         M(2))
                     ElseIf n = 1 Then
-                        解括号002 = InputBox( _
+                        解括号特殊函数 = InputBox( _
                         M(0), _
                         M(1))
                     ElseIf n = 0 Then
-                        解括号002 = IsDate( _
+                        解括号特殊函数 = IsDate( _
                         M(0))
                     End If
                 End If
@@ -731,7 +731,7 @@ Partial Public Class Calculator
                         If i Mod 2 = 0 Then
                             Call 解括号辅助(i)
                             If M(i) Then
-                                解括号002 = M(i + 1)
+                                解括号特殊函数 = M(i + 1)
                                 Exit Function
                             End If
                         End If
