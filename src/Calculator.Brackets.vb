@@ -143,7 +143,7 @@ Partial Public Class Calculator
                     Exit Function
                 End If
             End If
-            tempI2 = 0 : Stemp1 = "" : Stemp = ""
+            tempI2 = 0
             Stemp1 = str2
             Do While InStr(Stemp1, "@") <> 0
                 Stemp1 = Mid(Stemp1, InStr(Stemp1, "@") + 1)
@@ -154,7 +154,6 @@ Partial Public Class Calculator
             ReDim M(tempI2)
             Stemp1 = str2
             For I = 0 To tempI2
-                M(I) = Stemp1
                 If InStr(Stemp1, "@") = 0 Then
                     M(I) = Stemp1
                 Else
@@ -512,8 +511,6 @@ Partial Public Class Calculator
         End If
         解括号 = Replace(解括号, "[-", "{")
         解括号 = Replace(解括号, "{-", "[")
-        解括号 = Replace(解括号, "", "[")
-        解括号 = Replace(解括号, "", "]")
         解括号 = Replace(解括号, "E+", "EA")
         解括号 = Replace(解括号, "E-", "EB")
 

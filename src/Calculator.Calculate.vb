@@ -9,47 +9,46 @@ Partial Public Class Calculator
         On Error GoTo L1
         Dim Strjg As String
         While InStr(str1, "  ") <> 0
-            str1 = Replace(str1, "  ", "", 1, -1, 0)
+            str1 = Replace(str1, "  ", "")
         End While
 
-        str1 = Replace(str1, " ", "", 1, -1, 0)
+        str1 = Replace(str1, " ", "")
         ' "[-" is held as "{" while operators are evaluated; 打开括号 turns it back into "[-"
         ' before the square brackets are stripped.
-        str1 = Replace(str1, "[-", "{", 1, -1, 0)
+        str1 = Replace(str1, "[-", "{")
 
         While InStr(str1, "--") <> 0
-            str1 = Replace(str1, "--", "+", 1, -1, 0)
+            str1 = Replace(str1, "--", "+")
         End While
 
         While InStr(str1, "++") <> 0
-            str1 = Replace(str1, "++", "+", 1, -1, 0)
+            str1 = Replace(str1, "++", "+")
         End While
 
         While InStr(str1, "+-") <> 0
-            str1 = Replace(str1, "+-", "-", 1, -1, 0)
+            str1 = Replace(str1, "+-", "-")
         End While
 
 
         While InStr(str1, "-+") <> 0
-            str1 = Replace(str1, "-+", "-", 1, -1, 0)
+            str1 = Replace(str1, "-+", "-")
         End While
 
 
         ' Exponent signs are held as "EA"/"EB" so a number like 1E-5 is not split as a
         ' subtraction; 打开括号 turns them back into "E+"/"E-" at the end.
-        str1 = Replace(str1, "E+", "EA", 1, -1, 0)
-        str1 = Replace(str1, "E-", "EB", 1, -1, 0)
-        str1 = str1
+        str1 = Replace(str1, "E+", "EA")
+        str1 = Replace(str1, "E-", "EB")
 
-        str1 = Replace(str1, "TRUE", "-1", 1, -1, 0)
-        str1 = Replace(str1, "FALSE", "0", 1, -1, 0)
+        str1 = Replace(str1, "TRUE", "-1")
+        str1 = Replace(str1, "FALSE", "0")
 
         strjg = str1
         If str2 = "+-" Then
             ' A single leading minus with no other sign is just a negative number, so there is
             ' nothing to add or subtract. E- is masked again before the check so an exponent
             ' sign does not count.
-            If InStr(strjg, "+") = 0 And (InStr(strjg, "-") = 0 Or (InStr(strjg, "-") = 1 And InStr(Mid(Replace(strjg, "E-", "EB", 1, -1, 0), 2), "-") = 0)) Then GoTo L0
+            If InStr(strjg, "+") = 0 And (InStr(strjg, "-") = 0 Or (InStr(strjg, "-") = 1 And InStr(Mid(Replace(strjg, "E-", "EB"), 2), "-") = 0)) Then GoTo L0
             While InStr(strjg, "+") <> 0 Or InStr(strjg, "-") <> 0
                 strjg = 四则运算执行(strjg, str2)
                 If ERRORTF Then Return Nothing
@@ -88,32 +87,30 @@ L1:         四则运算 = "ERROR#" & Str(Err().Number)
     Private Function 打开括号(ByVal str1 As String) As Object
         On Error GoTo L0
         Dim Strjg As String
-        Dim i As Integer
         While InStr(str1, "  ") <> 0
-            str1 = Replace(str1, "  ", "", 1, -1, 0)
+            str1 = Replace(str1, "  ", "")
         End While
-        str1 = str1
-        str1 = Replace(str1, "MOD", "%", 1, -1, 0)
+        str1 = Replace(str1, "MOD", "%")
         Strjg = str1
 
-        Strjg = Replace(Strjg, "--", "+", 1, -1, 0)
+        Strjg = Replace(Strjg, "--", "+")
 
-        Strjg = Replace(Strjg, "``", "", 1, -1, 0)
+        Strjg = Replace(Strjg, "``", "")
 
-        Strjg = Replace(Strjg, "++", "+", 1, -1, 0)
+        Strjg = Replace(Strjg, "++", "+")
 
 
         While InStr(Strjg, "+-") <> 0
-            Strjg = Replace(Strjg, "+-", "-", 1, -1, 0)
+            Strjg = Replace(Strjg, "+-", "-")
         End While
 
 
         While InStr(Strjg, "-+") <> 0
-            Strjg = Replace(Strjg, "-+", "-", 1, -1, 0)
+            Strjg = Replace(Strjg, "-+", "-")
         End While
 
         While InStr(Strjg, "``") <> 0
-            Strjg = Replace(Strjg, "``", "", 1, -1, 0)
+            Strjg = Replace(Strjg, "``", "")
         End While
 
         While InStr(Strjg, ")") <> 0
@@ -132,13 +129,13 @@ L1:         四则运算 = "ERROR#" & Str(Err().Number)
             ERRORTF = True
             Return 打开括号
         End If
-        Strjg = Replace(Strjg, "EA", "E+", 1, -1, 0)
-        Strjg = Replace(Strjg, "EB", "E-", 1, -1, 0)
+        Strjg = Replace(Strjg, "EA", "E+")
+        Strjg = Replace(Strjg, "EB", "E-")
         Strjg = Replace(Strjg, "{", "[-")
-        Strjg = Replace(Strjg, "[", "", 1, -1, 0)
-        Strjg = Replace(Strjg, "]", "", 1, -1, 0)
+        Strjg = Replace(Strjg, "[", "")
+        Strjg = Replace(Strjg, "]", "")
         打开括号 = Strjg
-        If InStr(打开括号, Chr(14), 0) Then
+        If InStr(打开括号, Chr(14)) Then
             ERRORTF = True
             ERRORN = 3
             Return 打开括号
@@ -317,12 +314,12 @@ L0:
     '命令行
     '
     Public Function Calculate(ByVal X As String) As String
-        Dim i, j, k, ErrNum As Integer
-        Dim si, s1, s2, s3 As String
+        Dim i, j, k As Integer
+        Dim s1, s2 As String
         Dim Pr1, Pr2 As String
         Dim BLNBZ As Boolean
-        Dim No, BLNo As Integer
-        Dim Valuebl, BLNameM As Object
+        Dim BLNo As Integer
+        Dim BLNameM As Object
         '命令行
         HSSTRCSH()
 
@@ -349,46 +346,46 @@ L0:
         '全部转换成大写
         X = UCase(X)
         '& 转换成 Chr(20)
-        X = Replace(X, "&", Chr(20), 1, -1, 0)
-        X = Replace(X, Chr(-23646), """", 1, -1, 0)
-        X = Replace(X, "，", ",", 1, -1, 0)
+        X = Replace(X, "&", Chr(20))
+        X = Replace(X, Chr(-23646), """")
+        X = Replace(X, "，", ",")
         ' Half-width and full-width commas both become "@".
-        X = Replace(X, ",", "@", 1, -1, 0)
+        X = Replace(X, ",", "@")
 
 
         数据提取B = UCase(数据提取B)
         '& 转换成 Chr(20)
-        数据提取B = Replace(数据提取B, "&", Chr(20), 1, -1, 0)
-        数据提取B = Replace(数据提取B, Chr(-23646), """", 1, -1, 0)
-        数据提取B = Replace(数据提取B, "，", ",", 1, -1, 0)
-        数据提取B = Replace(数据提取B, ",", "@", 1, -1, 0)
+        数据提取B = Replace(数据提取B, "&", Chr(20))
+        数据提取B = Replace(数据提取B, Chr(-23646), """")
+        数据提取B = Replace(数据提取B, "，", ",")
+        数据提取B = Replace(数据提取B, ",", "@")
 
         ' Removes text from "'" to the end of its line. Replace drops every copy of that text,
         ' not just this one. For a comment on the last line with no line break, k = Len(X) +
         ' 1.
-        While InStr(X, "'", 0) <> 0
-            j = InStr(X, "'", 0)
-            k = InStr(j, X, vbCrLf, 0)
+        While InStr(X, "'") <> 0
+            j = InStr(X, "'")
+            k = InStr(j, X, vbCrLf)
             If k = 0 Then k = Len(X) + 1
             s2 = Mid(X, j, k - j)
-            X = Replace(X, s2, "", 1, -1, 0)
-            数据提取B = Replace(数据提取B, s2, "", 1, -1, 0)
+            X = Replace(X, s2, "")
+            数据提取B = Replace(数据提取B, s2, "")
         End While
         ' A ":" starts a new statement, and " _" followed by a line break joins the next line
         ' onto this one.
-        X = Replace(X, ":", vbCrLf, 1, -1, 0)
-        X = Replace(X, " _" & vbCrLf, "", 1, -1, 0)
+        X = Replace(X, ":", vbCrLf)
+        X = Replace(X, " _" & vbCrLf, "")
 
         ' The trailing line break lets the loop process the final statement.
         X = X & vbCrLf
-        数据提取B = Replace(数据提取B, ":", vbCrLf, 1, -1, 0)
-        数据提取B = Replace(数据提取B, " _" & vbCrLf, "", 1, -1, 0)
+        数据提取B = Replace(数据提取B, ":", vbCrLf)
+        数据提取B = Replace(数据提取B, " _" & vbCrLf, "")
         数据提取B = 数据提取B & vbCrLf
         Pr1 = ""
         Calculate = ""
         语句号 = 0
-        While InStr(X, vbCrLf, 0) <> 0
-            j = InStr(X, vbCrLf, 0)
+        While InStr(X, vbCrLf) <> 0
+            j = InStr(X, vbCrLf)
 
 
             '当前行
@@ -403,49 +400,49 @@ L0:
             语句号 = 语句号 + 1
             ' These characters in the raw line stop the script with error 3. Errors read
             ' "ERROR#n,statement".
-            If InStr(Pr2, "?", 0) <> 0 Or InStr(Pr2, "$", 0) <> 0 Or InStr(Pr2, "€", 0) <> 0 Then Calculate = "ERROR#3" & "," & Trim(语句号) : Exit While
+            If InStr(Pr2, "?") <> 0 Or InStr(Pr2, "$") <> 0 Or InStr(Pr2, "€") <> 0 Then Calculate = "ERROR#3" & "," & Trim(语句号) : Exit While
 
             '曾加
-            If InStr(Pr1, "=", 0) = 0 And InStr(Pr1, "PRINT ", 0) = 0 Then Pr1 = "PRINT " & Pr1
+            If InStr(Pr1, "=") = 0 And InStr(Pr1, "PRINT ") = 0 Then Pr1 = "PRINT " & Pr1
             ' A bare expression was given "PRINT " above. Mid from position 6 keeps the space
             ' that follows PRINT.
-            If InStr(Pr1, "PRINT ", 0) = 1 Then
+            If InStr(Pr1, "PRINT ") = 1 Then
                 s1 = 最终处理(CalculateLineB(标识附还原(Mid(Pr1, 6))))
 
-                If InStr(s2, "(", 0) <> 0 Then s2 = "ERROR#2"
+                If InStr(s2, "(") <> 0 Then s2 = "ERROR#2"
                 If Mid(s1, 1, 6) = "ERROR#" Then Calculate = s1 & "," & Trim(语句号) : Exit While
                 ' Each printed result ends with a line break; the last one is removed before
                 ' returning.
                 Calculate = Calculate & s1 & vbCrLf
-            ElseIf InStr(Pr1, "=", 0) <> 0 Then
-                s1 = Trim(Mid(Pr1, 1, InStr(Pr1, "=", 0) - 1))
+            ElseIf InStr(Pr1, "=") <> 0 Then
+                s1 = Trim(Mid(Pr1, 1, InStr(Pr1, "=") - 1))
                 ' Only letters, digits, "_" and codes above 128 pass these checks. Exit While
                 ' inside the For ends the whole script, not just the For.
                 For i = 0 To 47          '检查变量名是否合法
-                    If InStr(s1, Chr(i), 0) <> 0 Then Calculate = "ERROR#15" & "," & Trim(语句号) : Exit While
+                    If InStr(s1, Chr(i)) <> 0 Then Calculate = "ERROR#15" & "," & Trim(语句号) : Exit While
                 Next
                 For i = 58 To 64        '检查变量名是否合法
-                    If InStr(s1, Chr(i), 0) <> 0 Then Calculate = "ERROR#15" & "," & Trim(语句号) : Exit While
+                    If InStr(s1, Chr(i)) <> 0 Then Calculate = "ERROR#15" & "," & Trim(语句号) : Exit While
                 Next
 
                 For i = 91 To 94        '检查变量名是否合法
-                    If InStr(s1, Chr(i), 0) <> 0 Then Calculate = "ERROR#15" & "," & Trim(语句号) : Exit While
+                    If InStr(s1, Chr(i)) <> 0 Then Calculate = "ERROR#15" & "," & Trim(语句号) : Exit While
                 Next
 
-                If InStr(s1, "`", 0) <> 0 Then Calculate = "ERROR#15" & "," & Trim(语句号) : Exit While
+                If InStr(s1, "`") <> 0 Then Calculate = "ERROR#15" & "," & Trim(语句号) : Exit While
 
 
                 For i = 123 To 128      '检查变量名是否合法
-                    If InStr(s1, Chr(i), 0) <> 0 Then Calculate = "ERROR#15" & "," & Trim(语句号) : Exit While
+                    If InStr(s1, Chr(i)) <> 0 Then Calculate = "ERROR#15" & "," & Trim(语句号) : Exit While
                 Next
 
                 ' The first character must not be a digit or "_"; e.g. "1A" or "_A" give error
                 ' 15.
                 BLNameM = Mid(s1, 1, 1)
                 For i = 48 To 57
-                    BLNameM = Replace(BLNameM, Chr(i), "", 1, -1, 0)
+                    BLNameM = Replace(BLNameM, Chr(i), "")
                 Next
-                BLNameM = Replace(BLNameM, "_", "", 1, -1, 0)
+                BLNameM = Replace(BLNameM, "_", "")
                 If BLNameM = "" Then Calculate = "ERROR#15" & "," & Trim(语句号) : Exit While
 
                 ' The limit checked here is BLMax (255).
@@ -453,9 +450,9 @@ L0:
 
                 If 变量名合法性检查(s1) = False Then Calculate = "ERROR#15" & "," & Trim(语句号) : Exit While
 
-                s2 = CalculateLineB(标识附还原(Mid(Pr1, InStr(Pr1, "=", 0) + 1)))
+                s2 = CalculateLineB(标识附还原(Mid(Pr1, InStr(Pr1, "=") + 1)))
                 ' A "(" left in the result means an unmatched bracket.
-                If InStr(s2, "(", 0) <> 0 Then s2 = "ERROR#2"
+                If InStr(s2, "(") <> 0 Then s2 = "ERROR#2"
                 ' The line break is removed so the statement number sits on the same line as
                 ' the error code.
                 If Mid(s2, 1, 6) = "ERROR#" Then Calculate = Replace(s2, vbCrLf, "") & "," & Trim(语句号) : Exit While

@@ -1,8 +1,6 @@
 Option Strict Off
 Option Explicit On
 Partial Public Class Calculator
-#Region "全局变量"
-#End Region
 #Region "计算式处理"
     Function CalculateLine(ByVal X As String) As String
         '计算式处理
@@ -90,14 +88,12 @@ Partial Public Class Calculator
             End If
             '------表达式完整性检查---------
             X = Replace(X, ",", "")
-            Dim ZY As Object
-            ZY = X
             ' Catches a formula that is empty apart from placeholders, since the outer brackets
             ' were added above.
             If Replace(ZX, " ", "") = "()" Then
                 Return "ERROR#7"
             End If
-            If Len(ZY) = 0 Then
+            If Len(X) = 0 Then
                 ERRORN = 4
                 X = Replace("ERROR#" & Str(ERRORN), " ", "")
             Else
@@ -190,7 +186,6 @@ Partial Public Class Calculator
 
                     X = Replace(X, "(E)", "2.71828182845905")
                     Dim K1 As String
-                    K1 = ""
                     K1 = X
                     ' An exponent marker must be followed directly by a digit, or the result is
                     ' ERROR#4.
@@ -200,7 +195,6 @@ Partial Public Class Calculator
                         End If
                         K1 = Mid(K1, InStr(K1, "EA") + 2)
                     End While
-                    K1 = ""
                     K1 = X
                     While InStr(K1, "EB") <> 0
                         If Not IsNumeric(Mid(K1, InStr(K1, "EB") + 2, 1)) Then

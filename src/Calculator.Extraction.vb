@@ -111,27 +111,16 @@ Partial Public Class Calculator
         ' than text.
         On Error GoTo L0
         Dim T As Object
-        Dim T2 As Object
         Dim T3 As Object
         Dim T4 As Object
         Dim T5 As Object
         Dim T6 As Object
-        Dim 标识 As Object
-        Dim 标识2 As Object
         '备份提取数据
         T = A
         数据提取B = A
         '提取字符串常量
         While InStr(T, Chr(34)) <> 0
-            T2 = ""
-            T3 = ""
-            T4 = ""
-            T5 = ""
-            T6 = ""
-            标识 = ""
-            标识2 = ""
-            T2 = T
-            T3 = T2
+            T3 = T
             T4 = InStr(T3, Chr(34))
             T3 = Mid(T3, T4 + 1)
             T5 = InStr(T3, Chr(34))
@@ -143,7 +132,7 @@ Partial Public Class Calculator
             End If
             ' T6 is the literal with both of its quotes. For example, with a&"xy"&b, T4=3 and
             ' T5=3, so Mid gives "xy" with its quotes.
-            T6 = Mid(T2, T4, T5 + 1)
+            T6 = Mid(T, T4, T5 + 1)
             StrN = StrN + 1
             ' Slot 0 is never filled. The counter and the array grow even when OPT is not 0.
             ReDim Preserve StrV(StrN)
@@ -162,15 +151,7 @@ Partial Public Class Calculator
         End While
         '提取日期常量
         While InStr(T, "#") <> 0
-            T2 = ""
-            T3 = ""
-            T4 = ""
-            T5 = ""
-            T6 = ""
-            标识 = ""
-            标识2 = ""
-            T2 = T
-            T3 = T2
+            T3 = T
             T4 = InStr(T3, "#")
             T3 = Mid(T3, T4 + 1)
             T5 = InStr(T3, "#")
@@ -179,7 +160,7 @@ Partial Public Class Calculator
                 ERRORN = 12
                 Return "ERROR#12"
             End If
-            T6 = Mid(T2, T4, T5 + 1)
+            T6 = Mid(T, T4, T5 + 1)
             DateN = DateN + 1
             ReDim Preserve DateV(DateN)
             If OPT = 0 Then
@@ -275,9 +256,7 @@ L0:     ERRORN = Err.Number
              BLName(T) = X
            End If
         Next
-        Dim OT As Object
-        OT = A
-        Return OT
+        Return A
     End Function
     Private Function 变量名合法性检查(ByVal 变量名 As Object) As Boolean
         Dim i As Object

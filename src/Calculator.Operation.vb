@@ -231,7 +231,6 @@ Partial Public Class Calculator
             Part1 = Trim(Part1)
             TF = True
         End If
-        Dim str2_ As Integer = 0
         ' The suffix chooses the table and the number before it is the index. For example, "3€"
         ' reads NumberV(3).
         If InStr(Part2, "$") <> 0 Then
@@ -329,7 +328,7 @@ Partial Public Class Calculator
                 四则运算执行 = Mid(str1, 1, S1_) & "[" & Trim(Str(StrN)) & "$]"
             End If
         End If
-        Return Replace(Replace(Replace(Replace(Replace(四则运算执行, "[-", "{"), "", "["), "", "]"), "E+", "EA"), "E-", "EB")
+        Return Replace(Replace(Replace(四则运算执行, "[-", "{"), "E+", "EA"), "E-", "EB")
 ' Any runtime error stores its number in ERRORN, sets ERRORTF, and returns "ERROR#" followed by
 ' that number.
 A:
