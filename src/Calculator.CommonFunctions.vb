@@ -117,15 +117,15 @@ Partial Public Class Calculator
                     Exit Function
                 End If
                 ' The ReDim makes indices 1 to 4 exist even when fewer arguments came in. Empty
-                ' slots get -1 for the digit count and -2 (TriState.UseDefault) for the three
+                ' slots get -1 for the digit count and TriState.UseDefault for the three
                 ' flags, so the runtime's regional defaults apply.
                 ReDim Preserve M(4)
                 If M(1) = "" Then M(1) = -1
-                If M(2) = "" Then M(2) = -2
-                If M(3) = "" Then M(3) = -2
-                If M(4) = "" Then M(4) = -2
+                If M(2) = "" Then M(2) = TriState.UseDefault
+                If M(3) = "" Then M(3) = TriState.UseDefault
+                If M(4) = "" Then M(4) = TriState.UseDefault
                 ' Only the supplied entries go through the helper. The defaults set above stay as
-                ' numbers.
+                ' they are.
                 For I = 0 To n
                     解括号辅助(I)
                 Next I

@@ -278,12 +278,12 @@ L0:     ERRORN = Err.Number
         Return 结果
     End Function
     Public Sub About()
-        Dim X As String = "随想表达式计算类库4.0系列含有以下产品：" & Chr(13) & Chr(10)
-        X = X & "COM版、托管代码版、嵌入式托管代码版" & Chr(13) & Chr(10)
-        X = X & "本产品为：嵌入式托管代码版，版本：4.0.2004.0910" & Chr(13) & Chr(10)
-        X = X & "(c)2002-2004 ixvonix 随想软件 版权所有。" & Chr(13) & Chr(10)
-        X = X & "http://www.calc-lib.example" & Chr(13) & Chr(10)
-        X = X & "mailto:support@calc-lib.example" & Chr(13) & Chr(10)
+        Dim X As String = "随想表达式计算类库4.0系列含有以下产品：" & vbCrLf
+        X = X & "COM版、托管代码版、嵌入式托管代码版" & vbCrLf
+        X = X & "本产品为：嵌入式托管代码版，版本：4.0.2004.0910" & vbCrLf
+        X = X & "(c)2002-2004 ixvonix 随想软件 版权所有。" & vbCrLf
+        X = X & "http://www.calc-lib.example" & vbCrLf
+        X = X & "mailto:support@calc-lib.example" & vbCrLf
         X = X & "mailto:calc-lib@mail.example"
         ' The message box blocks until the user closes it.
         MsgBox(X, MsgBoxStyle.Information, "关于随想表达式计算类库系列")

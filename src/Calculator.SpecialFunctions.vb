@@ -125,14 +125,13 @@ Partial Public Class Calculator
                     For i = 0 To n
                         Call 解括号辅助(i)
                     Next
-                    ' Omitted optional arguments are passed as 0. A Due of 0 is the same as
-                    ' DueDate.EndOfPeriod.
+                    ' An omitted PV is passed as 0 and an omitted Due as DueDate.EndOfPeriod.
                     If n = 4 Then
                         解括号特殊函数 = FV(M(0), M(1), M(2), M(3), M(4))
                     ElseIf n = 3 Then
-                        解括号特殊函数 = FV(M(0), M(1), M(2), M(3), 0)
+                        解括号特殊函数 = FV(M(0), M(1), M(2), M(3), DueDate.EndOfPeriod)
                     ElseIf n = 2 Then
-                        解括号特殊函数 = FV(M(0), M(1), M(2), 0, 0)
+                        解括号特殊函数 = FV(M(0), M(1), M(2), 0, DueDate.EndOfPeriod)
                     End If
                 End If
 
@@ -168,13 +167,13 @@ Partial Public Class Calculator
                     For i = 0 To n
                         Call 解括号辅助(i)
                     Next
-                    ' With four or five arguments, the missing FV and Due are passed as 0.
+                    ' With four or five arguments, the missing FV is passed as 0 and Due as EndOfPeriod.
                     If n = 5 Then
                         解括号特殊函数 = IPmt(M(0), M(1), M(2), M(3), M(4), M(5))
                     ElseIf n = 4 Then
-                        解括号特殊函数 = IPmt(M(0), M(1), M(2), M(3), M(4), 0)
+                        解括号特殊函数 = IPmt(M(0), M(1), M(2), M(3), M(4), DueDate.EndOfPeriod)
                     ElseIf n = 3 Then
-                        解括号特殊函数 = IPmt(M(0), M(1), M(2), M(3), 0, 0)
+                        解括号特殊函数 = IPmt(M(0), M(1), M(2), M(3), 0, DueDate.EndOfPeriod)
                     End If
                 End If
 
@@ -279,14 +278,14 @@ Partial Public Class Calculator
                     For i = 0 To n
                         Call 解括号辅助(i)
                     Next
-                    ' Omitted FV and Due are passed as 0, which means a zero final balance and
-                    ' payment at the end of each period.
+                    ' An omitted FV is passed as 0 and Due as EndOfPeriod, which means a zero final
+                    ' balance and payment at the end of each period.
                     If n = 4 Then
                         解括号特殊函数 = NPer(M(0), M(1), M(2), M(3), M(4))
                     ElseIf n = 3 Then
-                        解括号特殊函数 = NPer(M(0), M(1), M(2), M(3), 0)
+                        解括号特殊函数 = NPer(M(0), M(1), M(2), M(3), DueDate.EndOfPeriod)
                     ElseIf n = 2 Then
-                        解括号特殊函数 = NPer(M(0), M(1), M(2), 0, 0)
+                        解括号特殊函数 = NPer(M(0), M(1), M(2), 0, DueDate.EndOfPeriod)
                     End If
                 End If
 
@@ -355,13 +354,13 @@ Partial Public Class Calculator
                     For i = 0 To n
                         Call 解括号辅助(i)
                     Next
-                    ' Omitted FV and Due are passed as 0, as in FV and NPER.
+                    ' Omitted FV and Due are passed as 0 and EndOfPeriod, as in FV and NPER.
                     If n = 4 Then
                         解括号特殊函数 = Pmt(M(0), M(1), M(2), M(3), M(4))
                     ElseIf n = 3 Then
-                        解括号特殊函数 = Pmt(M(0), M(1), M(2), M(3), 0)
+                        解括号特殊函数 = Pmt(M(0), M(1), M(2), M(3), DueDate.EndOfPeriod)
                     ElseIf n = 2 Then
-                        解括号特殊函数 = Pmt(M(0), M(1), M(2), 0, 0)
+                        解括号特殊函数 = Pmt(M(0), M(1), M(2), 0, DueDate.EndOfPeriod)
                     End If
                 End If
 
@@ -396,13 +395,13 @@ Partial Public Class Calculator
                     For i = 0 To n
                         Call 解括号辅助(i)
                     Next
-                    ' With four or five arguments, the missing FV and Due are passed as 0.
+                    ' With four or five arguments, the missing FV is passed as 0 and Due as EndOfPeriod.
                     If n = 5 Then
                         解括号特殊函数 = PPmt(M(0), M(1), M(2), M(3), M(4), M(5))
                     ElseIf n = 4 Then
-                        解括号特殊函数 = PPmt(M(0), M(1), M(2), M(3), M(4), 0)
+                        解括号特殊函数 = PPmt(M(0), M(1), M(2), M(3), M(4), DueDate.EndOfPeriod)
                     ElseIf n = 3 Then
-                        解括号特殊函数 = PPmt(M(0), M(1), M(2), M(3), 0, 0)
+                        解括号特殊函数 = PPmt(M(0), M(1), M(2), M(3), 0, DueDate.EndOfPeriod)
                     End If
                 End If
 
@@ -436,13 +435,13 @@ Partial Public Class Calculator
                     For i = 0 To n
                         Call 解括号辅助(i)
                     Next
-                    ' Omitted FV and Due are passed as 0.
+                    ' Omitted FV and Due are passed as 0 and EndOfPeriod.
                     If n = 4 Then
                         解括号特殊函数 = PV(M(0), M(1), M(2), M(3), M(4))
                     ElseIf n = 3 Then
-                        解括号特殊函数 = PV(M(0), M(1), M(2), M(3), 0)
+                        解括号特殊函数 = PV(M(0), M(1), M(2), M(3), DueDate.EndOfPeriod)
                     ElseIf n = 2 Then
-                        解括号特殊函数 = PV(M(0), M(1), M(2), 0, 0)
+                        解括号特殊函数 = PV(M(0), M(1), M(2), 0, DueDate.EndOfPeriod)
                     End If
                 End If
 
@@ -482,9 +481,9 @@ Partial Public Class Calculator
                     ElseIf n = 4 Then
                         解括号特殊函数 = Rate(M(0), M(1), M(2), M(3), M(4), 0.1)
                     ElseIf n = 3 Then
-                        解括号特殊函数 = Rate(M(0), M(1), M(2), M(3), 0, 0.1)
+                        解括号特殊函数 = Rate(M(0), M(1), M(2), M(3), DueDate.EndOfPeriod, 0.1)
                     ElseIf n = 2 Then
-                        解括号特殊函数 = Rate(M(0), M(1), M(2), 0, 0, 0.1)
+                        解括号特殊函数 = Rate(M(0), M(1), M(2), 0, DueDate.EndOfPeriod, 0.1)
                     End If
                 End If
 

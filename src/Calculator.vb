@@ -26,7 +26,7 @@ Partial Public Class Calculator
     Private Const BLMax As Integer = 255
     Private Const NameLenMax As Integer = 15
     Private Const FunMax As Integer = 114
-    Private FunStr(114) As String
+    Private FunStr(FunMax) As String
     Private M() As Object
     Private HS As Boolean
     Private 数据提取B As String 'DataSeek_function
